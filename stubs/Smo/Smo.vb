@@ -2,7 +2,6 @@
 ' had here: only what Form1 calls. SqlBackup writes, as the server would, a backup file naming the
 ' database and the server at each file device's path, and fails when that path's folder is missing.
 Imports System.Collections.Generic
-Imports System.IO
 
 Namespace Microsoft.SqlServer.Management.Common
     Public Class ServerConnection
