@@ -84,7 +84,11 @@ Public Class Form1
             sendMail("NC Backup Completed!", "Backup completed on " & Now.ToString)
         Catch ex As Exception
             WriteToLog("NC Backup Error: " & ex.Message)
-            sendMail("NC Backup Error", ex.Message)
+            Try
+                sendMail("NC Backup Error", ex.Message)
+            Catch mailEx As Exception
+                WriteToLog("NC Backup Error: " & mailEx.Message)
+            End Try
         Finally
             ' The form only exists to run once, so it closes after success or failure.
             Me.Close()
@@ -102,7 +106,7 @@ Public Class Form1
         ' Parts are not zero-padded, so month 3 and minute 5 appear as "-3-" and "-5-".
         Dim sBakName As String = sDBName & "-" & Today.Month & "-" & Today.Day & "-" & Today.Year & "-" & Now.Hour & "-" & Now.Minute & "-" & Now.Second & ".bak"
         Dim sBakPath As String = sTempBackDir & sBakName
-        Dim sZipPath As String = sLiveBackDir & sBakName.Replace("bak", "zip")
+        Dim sZipPath As String = sLiveBackDir & Path.ChangeExtension(sBakName, "zip")
         Dim bdi As New BackupDeviceItem(sBakPath, DeviceType.File)
         bk.Devices.Add(bdi)
         ' The server writes the .bak to this path, and the lines below read it from here, so the

@@ -10,6 +10,7 @@ Imports Xunit
 Public Class BackupRunTests
     Private ReadOnly LogPath As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "BackupLog" & Now.ToString("yyMMdd") & ".txt")
     Private ReadOnly Work As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
+    Private Output As String
 
     Public Sub New()
         Directory.CreateDirectory(Path.Combine(Work, "temp"))
@@ -26,10 +27,12 @@ Public Class BackupRunTests
         File.Delete(LogPath)
         Dim start As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "LanraDor.exe") & """")
         start.UseShellExecute = False
+        start.RedirectStandardOutput = True
         start.WorkingDirectory = Work
         start.EnvironmentVariables("MONO_IOMAP") = "all"
         Using p As Process = Process.Start(start)
             Assert.True(p.WaitForExit(60000), "the program did not end by itself")
+            Output = p.StandardOutput.ReadToEnd()
             Return p.ExitCode
         End Using
     End Function
@@ -132,6 +135,9 @@ Public Class BackupRunTests
     Public Sub UnreachableMailServerIsLoggedAsSendEmailError()
         Run(".\live", FreePort(), "secret")
 
-        Assert.Contains(vbTab & "NC Backup Error: SendEmail:", File.ReadAllText(LogPath))
+        Dim log As String() = File.ReadAllLines(LogPath)
+        Assert.Equal(3, log.Length)
+        Assert.All(log.Skip(1), Sub(line) Assert.Contains(vbTab & "NC Backup Error: SendEmail:", line))
+        Assert.DoesNotContain("SendEmail", Output)
     End Sub
 End Class
