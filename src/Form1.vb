@@ -114,7 +114,7 @@ Public Class Form1
         bk.SqlBackup(server1)
         Dim ostream As ZipOutputStream = New ZipOutputStream(File.Create(sZipPath))
         Try
-            ostream.SetLevel(9)
+            ostream.SetLevel(ICSharpCode.SharpZipLib.Zip.Compression.Deflater.BEST_COMPRESSION)
             ' VB array bounds are inclusive, so this buffer holds 4097 bytes.
             Dim buffer As Byte() = New Byte(4096) {}
             Dim f As FileStream = File.OpenRead(sBakPath)
